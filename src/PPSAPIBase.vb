@@ -114,7 +114,7 @@ Public Class PPSAPIBase
     End Function
 
     Public Function GetAuthString()
-        Return authHeader
+        Return authString
     End Function
 
     Public Function Json(inJson As Boolean)
