@@ -392,6 +392,7 @@ Public Class PPSAPIBase
             Dim stream = response.GetResponseStream
             Dim reader As New StreamReader(stream)
             Dim responseString = reader.ReadToEnd
+            response.Close()
 
             ' The limit is raised so that large responses don't exceed the serializer's default
             ' maximum.
@@ -414,6 +415,7 @@ Public Class PPSAPIBase
                 streamByte.CopyTo(s)
 
                 Dim abytes() As Byte = s.ToArray()
+                response.Close()
                 Return abytes
             End If
         End If
@@ -422,6 +424,7 @@ Public Class PPSAPIBase
         Dim rstream = response.GetResponseStream
         Dim rreader As New StreamReader(rstream)
         Dim rresponseString = rreader.ReadToEnd
+        response.Close()
 
         Return rresponseString
 
