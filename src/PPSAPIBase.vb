@@ -408,6 +408,7 @@ Public Class PPSAPIBase
 
             ' A 204 response returns Nothing rather than an empty array.
             If httpWebResponse.StatusCode = HttpStatusCode.NoContent Then
+                response.Close()
                 Return Nothing
             Else
                 Dim streamByte = response.GetResponseStream()
