@@ -192,7 +192,7 @@ Public Class PPSAPIBase
         'additional query params
         If queryParams.Count > 0 Then
             For Each qrPair In queryParams
-                paramString += qrPair.Key & "=" + qrPair.Value & "&"
+                paramString += qrPair.Key & "=" & qrPair.Value & "&"
             Next
         End If
 
