@@ -313,8 +313,7 @@ Public Class PPSAPIBase
             If contentType = "application/json" Then
                 Dim serializer = New JavaScriptSerializer
                 Dim jsonContent = serializer.Serialize(formParams)
-                ' On .NET Framework, Encoding.Default is the machine's ANSI code page.
-                body = Encoding.Default.GetBytes(jsonContent)
+                body = Encoding.UTF8.GetBytes(jsonContent)
                 contentLength = body.Length
             Else
                 body = Encoding.Default.GetBytes(dataToPost)
