@@ -275,7 +275,7 @@ Public Class PPSAPIBase
 
             For Each kvq As KeyValuePair(Of String, Object) In formParams
                 If TypeOf (kvq.Value) Is String Then
-                    md.Add(kvq.Key + "=" + HttpUtility.UrlEncode(kvq.Value)).ToString()
+                    md.Add(kvq.Key + "=" + HttpUtility.UrlEncode(kvq.Value))
                 End If
             Next
 
@@ -336,7 +336,7 @@ Public Class PPSAPIBase
         End If
 
         header.Add("Authorization: " & authHeader)
-        header.Add(("PPS-SystemID: " & serialno))
+        header.Add("PPS-SystemID: " & serialno)
         header.Add("PPS-SyncCycleID: " & synccycleid)
 
         ' ServicePointManager is process-wide, so this affects every later request in the process.
@@ -379,7 +379,7 @@ Public Class PPSAPIBase
             ' Nothing, so callers see the same result whatever the cause.
             response = request.GetResponse
         Catch ex As Exception
-            WriteToFile("API Exception = :" & ex.Message.ToString & ":", "sendrequest - Error from web response")
+            WriteToFile("API Exception = :" & ex.Message & ":", "sendrequest - Error from web response")
             Return Nothing
 
         End Try
