@@ -238,9 +238,9 @@ Public Class PPSAPIBase
         Dim key As Byte() = encoding.GetBytes(inSignatureKey)
         Dim hmac As New HMACSHA1(key)
 
-        Dim signature As Byte() = encoding.GetBytes(inSignatureBaseStr)
+        Dim signatureBaseBytes As Byte() = encoding.GetBytes(inSignatureBaseStr)
 
-        Return Convert.ToBase64String(hmac.ComputeHash(signature))
+        Return Convert.ToBase64String(hmac.ComputeHash(signatureBaseBytes))
 
     End Function
 
@@ -442,10 +442,10 @@ Public Class PPSAPIBase
         ' one file per log name per day.
         Dim strFileSpec As String = SynchLocation & "logs\" & inLogFile & datePart & ".txt"
 
-        Dim objReader As System.IO.StreamWriter
-        objReader = My.Computer.FileSystem.OpenTextFileWriter(strFileSpec, True)
-        objReader.WriteLine(inString & " - " & currentTime.ToString("dd MM yyyy HH:mm:ss.fff"))
-        objReader.Close()
+        Dim objWriter As System.IO.StreamWriter
+        objWriter = My.Computer.FileSystem.OpenTextFileWriter(strFileSpec, True)
+        objWriter.WriteLine(inString & " - " & currentTime.ToString("dd MM yyyy HH:mm:ss.fff"))
+        objWriter.Close()
 
     End Sub
 End Class
