@@ -25,7 +25,7 @@ Public Class SigningTests
     End Sub
 
     <Fact>
-    Public Sub Job1_SignsMethodEndpointWithoutPortRouteOAuthFieldsAndQuery()
+    Public Sub SignsMethodEndpointWithoutPortRouteOAuthFieldsAndQuery()
         Dim api = Signed("ss")
 
         Assert.Matches("^GET&http://127\.0\.0\.1/items&oauth_nonce=[0-9a-zA-Z]{30}&oauth_timestamp=\d+" &
